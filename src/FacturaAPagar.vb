@@ -117,8 +117,8 @@ Public Class FacturaAPagar
                 Dim DescipcionGasto As String = DescripcionTipoGasto
                 Dim estadoOrdenPago As Long = 0
                 Dim NumOrdenPago As Long = 0
-                ' NumOrdenPago is worked out even when ordenPago is supplied. The cheque links and
-                ' the audit text below use it in both cases.
+                ' NumOrdenPago is the next free order number. When ordenPago is supplied it becomes
+                ' that order below, so the cheque links and the audit text name the order joined.
                 sql = "SELECT MAX(NROORDEN) AS MAXORDEN FROM ORDENPAGO WHERE CODEMPRESA = " & codigo_empresa & ""
                 cmd.CommandText = sql
                 dr = cmd.ExecuteReader
@@ -142,6 +142,7 @@ Public Class FacturaAPagar
                 If Not ordenPago.Trim = "" Then
                     sql = "UPDATE COMPRAS SET NROORDEN = @NROORDEN WHERE CODCOMPRA = " & codcompras & "  AND CODEMPRESA = " & codigo_empresa & " "
                     cmd.Parameters.AddWithValue("@NROORDEN", ordenPago)
+                    NumOrdenPago = ordenPago
                 Else
                     sql = "INSERT INTO ORDENPAGO (NROORDEN, CODMONEDA, CODPROVEEDOR, CODSUCURSAL, FECORDEN, CONCEPTO, " & _
                     " IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA, COTIZACION1, COTIZACION2, ESTADO, CODCOMPRA) " & _
@@ -288,7 +289,7 @@ Public Class FacturaAPagar
                         ' one requested.
                         If confImprimeCheque = 1 Then
                             sql = sql & "UPDATE CHEQUERA SET ULTIMONUMERO =  @NUMEROCOMPROBANTE " & _
-                            "WHERE CODTIPOCHEQUE = @CODTIPODEBITO AND CODEMPRESA = " & codigo_empresa & " " & _
+                            "WHERE CODTIPOCHEQUE = @CODTIPOCHEQUE AND CODEMPRESA = " & codigo_empresa & " " & _
                             "AND NUMCUENTA = @CUENTA AND CODBANCO = @CODBANCO"
                         End If
                         sql = sql & " SELECT @CODIGODEBITO AS CODIGODEBITO "
@@ -414,6 +415,7 @@ Public Class FacturaAPagar
                     myTrans.Commit()
                 Else
                     myTrans.Rollback("ComprobanteCompras")
+                    Return 0
                 End If
 
                 Return codcompras
@@ -704,26 +706,17 @@ Public Class FacturaAPagar
                     Next
                 End If
 
-                'OBTENEMOS EL CODIGO DEL EGRESO PARA LUEGO BORRAR LA FILA EN CAJAEGRESOS
+                ' Every cash outflow of the old payment lines goes, found before COMPRASFORMAPAGO is
+                ' cleared, as in eliminar.
                 sql = ""
-                ' codeegreso keeps the code from the last row read. A NULL code reads as 0, and
-                ' the DELETE below then matches CODEGRESO 0.
-                sql = "SELECT ISNULL(CODEGRESO,0) AS CODEGRESO FROM COMPRASFORMAPAGO WHERE CODCOMPRA = " & cod_compra & ""
+                sql = "DELETE FROM CAJAEGRESOS WHERE CODEGRESO IN(SELECT CODEGRESO FROM COMPRASFORMAPAGO WHERE CODCOMPRA = @CODCOMPRA) "
+                Cmd.Parameters.AddWithValue("@CODCOMPRA", cod_compra)
                 Cmd.CommandText = sql
-                dr = Cmd.ExecuteReader
-                Dim codeegreso As Long = 0
-                While dr.Read()
-                    codeegreso = dr.Item("CODEGRESO")
-                End While
-                dr.Close()
+                Cmd.ExecuteNonQuery()
+                Cmd.Parameters.Clear()
 
                 sql = ""
                 sql = "DELETE FROM COMPRASFORMAPAGO WHERE CODCOMPRA = " & cod_compra & ""
-                Cmd.CommandText = sql
-                Cmd.ExecuteNonQuery()
-
-                sql = ""
-                sql = "DELETE FROM CAJAEGRESOS WHERE CODEGRESO = " & codeegreso & " "
                 Cmd.CommandText = sql
                 Cmd.ExecuteNonQuery()
             Else
@@ -773,25 +766,17 @@ Public Class FacturaAPagar
                     Cmd.CommandText = sql
                     Cmd.ExecuteNonQuery()
 
-                    'OBTENEMOS EL CODIGO DEL EGRESO PARA LUEGO BORRAR LA FILA EN CAJAEGRESOS
+                    ' Every cash outflow of the old payment lines goes, found before COMPRASFORMAPAGO is
+                    ' cleared, as in eliminar.
                     sql = ""
-                    sql = "SELECT ISNULL(CODEGRESO,0) AS CODEGRESO FROM COMPRASFORMAPAGO WHERE CODCOMPRA = " & cod_compra & ""
+                    sql = "DELETE FROM CAJAEGRESOS WHERE CODEGRESO IN(SELECT CODEGRESO FROM COMPRASFORMAPAGO WHERE CODCOMPRA = @CODCOMPRA) "
+                    Cmd.Parameters.AddWithValue("@CODCOMPRA", cod_compra)
                     Cmd.CommandText = sql
-                    dr = Cmd.ExecuteReader
-
-                    Dim codeegreso As Long = 0
-                    While dr.Read()
-                        codeegreso = dr.Item("CODEGRESO")
-                    End While
-                    dr.Close()
+                    Cmd.ExecuteNonQuery()
+                    Cmd.Parameters.Clear()
 
                     sql = ""
                     sql = "DELETE FROM COMPRASFORMAPAGO WHERE CODCOMPRA = " & cod_compra & ""
-                    Cmd.CommandText = sql
-                    Cmd.ExecuteNonQuery()
-
-                    sql = ""
-                    sql = "DELETE FROM CAJAEGRESOS WHERE CODEGRESO = " & codeegreso & " "
                     Cmd.CommandText = sql
                     Cmd.ExecuteNonQuery()
 
@@ -909,7 +894,7 @@ Public Class FacturaAPagar
                             " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, '" & fecha_compra & "', @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DiferenciaDias & ", 0)"
                             If confImprimeCheque = 1 Then
                                 sql = sql & "UPDATE CHEQUERA SET ULTIMONUMERO =  @NUMEROCOMPROBANTE " & _
-                                "WHERE CODTIPOCHEQUE = @CODTIPODEBITO AND CODEMPRESA = " & codigo_empresa & " " & _
+                                "WHERE CODTIPOCHEQUE = @CODTIPOCHEQUE AND CODEMPRESA = " & codigo_empresa & " " & _
                                 "AND NUMCUENTA = @CUENTA AND CODBANCO = @CODBANCO"
                             End If
                             sql = sql & " SELECT @CODIGODEBITO AS CODIGODEBITO "
@@ -1031,6 +1016,7 @@ Public Class FacturaAPagar
                 myTrans.Commit()
             Else
                 myTrans.Rollback("ComprobanteCompras")
+                Return False
             End If
             Return True
         Catch ex As Exception
