@@ -50,6 +50,7 @@ Public Class Motor
     ' The session whose open transaction logs what it writes, so that a rollback can undo it.
     Private sesionEnCurso As Object
     Private ultimoError As ErrorSql
+    Private agregados As Integer
 
     Public Sub New()
         db = New SqliteConnection("Data Source=:memory:")
@@ -62,6 +63,13 @@ Public Class Motor
         db.CreateFunction(Of Object, Object)("a_fecha", Function(v) AFecha(v))
         db.CreateFunction(Of Object, Object)("a_texto", Function(v) ATexto(v))
         db.CreateFunction(Of Object, Object)("estilo103", Function(v) Estilo103(v))
+        ' A scalar subquery may give one row at most.
+        db.CreateAggregate(Of Object, Object(), Object)("unico", New Object() {False, Nothing},
+            Function(acc, v)
+                If CBool(acc(0)) Then Throw Falla(512, "Subquery returned more than 1 value. This is not permitted when the subquery follows =, !=, <, <= , >, >= or when the subquery is used as an expression.")
+                Return New Object() {True, v}
+            End Function,
+            Function(acc) acc(1))
         Sqlite("CREATE TABLE deshacer (id INTEGER PRIMARY KEY AUTOINCREMENT, sesion INTEGER, orden TEXT)")
     End Sub
 
@@ -340,7 +348,7 @@ Public Class Motor
                 Return Conversion(c.DataType, c.Parameter, If(c.Style Is Nothing, "", DirectCast(c.Style, Literal).Value), t)
             Case TypeOf e Is ScalarSubquery
                 Dim tipos As New List(Of Tipo)
-                Dim sql = Consulta(DirectCast(e, ScalarSubquery).QueryExpression, New List(Of String), tipos, Nothing)
+                Dim sql = Consulta(DirectCast(e, ScalarSubquery).QueryExpression, New List(Of String), tipos, Nothing, True)
                 t = tipos(0)
                 Return "(" & sql & ")"
         End Select
@@ -376,9 +384,11 @@ Public Class Motor
                 t = New Tipo("D"c)
                 Return "getdate()"
             Case "MAX", "MIN", "SUM", "AVG"
+                agregados += 1
                 t = tipos(0)
                 Return nombre & "(" & distinto & args(0) & ")"
             Case "COUNT"
+                agregados += 1
                 t = New Tipo("I"c)
                 Return "count(" & distinto & args(0) & ")"
         End Select
@@ -433,13 +443,15 @@ Public Class Motor
     End Function
 
     ''' <summary>Translates a query. Names and types of its columns are added to the lists; the
-    ''' variables of a SELECT @var = ... go to asignas.</summary>
-    Private Function Consulta(q As QueryExpression, nombres As List(Of String), tipos As List(Of Tipo), asignas As List(Of String)) As String
-        If TypeOf q Is QueryParenthesisExpression Then Return Consulta(DirectCast(q, QueryParenthesisExpression).QueryExpression, nombres, tipos, asignas)
+    ''' variables of a SELECT @var = ... go to asignas. The single column of a scalar subquery
+    ''' that is not an aggregate goes through unico.</summary>
+    Private Function Consulta(q As QueryExpression, nombres As List(Of String), tipos As List(Of Tipo), asignas As List(Of String), Optional escalar As Boolean = False) As String
+        If TypeOf q Is QueryParenthesisExpression Then Return Consulta(DirectCast(q, QueryParenthesisExpression).QueryExpression, nombres, tipos, asignas, escalar)
         Dim qs = TryCast(q, QuerySpecification)
         If qs Is Nothing Then Throw New ErrorSql(40000, "Query not supported by the stand-in: " & q.GetType().Name)
         Dim ambito As New List(Of KeyValuePair(Of String, String))
         ambitos.Add(ambito)
+        Dim previos = agregados
         Try
             Dim desde = ""
             If qs.FromClause IsNot Nothing Then desde = " FROM " & String.Join(", ", qs.FromClause.TableReferences.Select(Function(r) Tabla(r, ambito)))
@@ -450,6 +462,7 @@ Public Class Motor
                     Case TypeOf el Is SelectScalarExpression
                         Dim se = DirectCast(el, SelectScalarExpression)
                         Dim sql = X(se.Expression, t)
+                        If escalar AndAlso agregados = previos AndAlso qs.GroupByClause Is Nothing AndAlso qs.SelectElements.Count = 1 Then sql = "unico(" & sql & ")"
                         Dim col = TryCast(se.Expression, ColumnReferenceExpression)
                         nombres.Add(If(se.ColumnName IsNot Nothing, se.ColumnName.Value, If(col IsNot Nothing, col.MultiPartIdentifier.Identifiers.Last().Value, "")))
                         tipos.Add(t)
@@ -480,6 +493,7 @@ Public Class Motor
             If qs.TopRowFilter IsNot Nothing Then sb.Append(" LIMIT " & X(qs.TopRowFilter.Expression, tt))
             Return sb.ToString()
         Finally
+            agregados = previos
             ambitos.Remove(ambito)
         End Try
     End Function
