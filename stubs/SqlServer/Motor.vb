@@ -63,6 +63,7 @@ Public Class Motor
         db.CreateFunction(Of Object, Object)("a_fecha", Function(v) AFecha(v))
         db.CreateFunction(Of Object, Object)("a_texto", Function(v) ATexto(v))
         db.CreateFunction(Of Object, Object)("estilo103", Function(v) Estilo103(v))
+        db.CreateFunction(Of Object, Long, Object)("texto_num", Function(v, escala) If(v Is Nothing OrElse TypeOf v Is DBNull, Nothing, Convert.ToDecimal(v, Inv).ToString("F" & escala, Inv)))
         ' A scalar subquery may give one row at most.
         db.CreateAggregate(Of Object, Object(), Object)("unico", New Object() {False, Nothing},
             Function(acc, v)
@@ -379,7 +380,7 @@ Public Class Motor
                 Return "ifnull(" & args(0) & ", " & args(1) & ")"
             Case "RTRIM", "LTRIM", "UPPER", "LOWER"
                 t = New Tipo("S"c)
-                Return nombre.ToLowerInvariant() & "(" & args(0) & ")"
+                Return nombre.ToLowerInvariant() & "(" & Texto(args(0), tipos(0)) & ")"
             Case "GETDATE"
                 t = New Tipo("D"c)
                 Return "getdate()"
@@ -401,7 +402,7 @@ Public Class Motor
         t = TipoDe(dt)
         Select Case t.Clase
             Case "S"c
-                sql = If(estilo = "103", "estilo103(" & sql & ")", "a_texto(" & sql & ")")
+                sql = If(estilo = "103", "estilo103(" & sql & ")", "a_texto(" & Texto(sql, tv) & ")")
                 Dim s = DirectCast(dt, SqlDataTypeReference)
                 If s.Parameters.Count > 0 AndAlso TypeOf s.Parameters(0) Is IntegerLiteral Then sql = "substr(" & sql & ", 1, " & s.Parameters(0).Value & ")"
                 Return sql
@@ -409,6 +410,11 @@ Public Class Motor
                 Return Coercion(sql, t)
         End Select
         Return sql
+    End Function
+
+    ''' <summary>A number as text shows all the digits of its scale, as SQL Server writes a numeric.</summary>
+    Private Function Texto(sql As String, t As Tipo) As String
+        Return If(t.Clase = "N"c AndAlso t.Escala > 0, "texto_num(" & sql & ", " & t.Escala & ")", sql)
     End Function
 
     Private Function B(e As BooleanExpression) As String
