@@ -92,6 +92,8 @@ Public Class Motor
             Next
         Catch ex As ErrorSql
             fallo = ex
+        Catch ex As Exception
+            fallo = New ErrorSql(50000, ex.Message)
         End Try
         sesionEnCurso = Nothing
         Return salida
