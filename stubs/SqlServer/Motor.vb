@@ -620,7 +620,7 @@ Public Class Motor
         Return CDbl(d)
     End Function
 
-    Public Function AFecha(v As Object) As Object
+    Private Function AFecha(v As Object) As Object
         If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
         If TypeOf v Is Long OrElse TypeOf v Is Double Then Return New DateTime(1900, 1, 1).AddDays(CDbl(v)).ToString(FormatoFecha, Inv)
         Dim s = CStr(v).Trim()
@@ -656,7 +656,7 @@ Public Class Motor
     Private Function Tipificar(v As Object, t As Tipo) As Object
         If v Is Nothing OrElse TypeOf v Is DBNull Then Return Nothing
         Select Case t.Clase
-            Case "N"c : Return Math.Round(Convert.ToDecimal(ANumero(v, t.Escala), Inv), t.Escala)
+            Case "N"c : Return Convert.ToDecimal(ANumero(v, t.Escala), Inv)
             Case "I"c : Return CLng(ANumero(v, 0))
             Case "F"c : Return Convert.ToDouble(v, Inv)
             Case "D"c : Return DateTime.ParseExact(CStr(AFecha(v)), FormatoFecha, Inv)
