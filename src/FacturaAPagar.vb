@@ -57,6 +57,7 @@ Public Class FacturaAPagar
         ' The extra conditions are appended to the company code in one argument. A positive result
         ' returns 0 before any transaction is opened, so nothing is written.
         If sentFuncion.Validar_Tabla("CODCOMPRA", "COMPRAS", "NUMCOMPRA", numero_compra, codigo_empresa.ToString + " AND CODCOMPROBANTE = " & codigo_comprobante & " AND CODPROVEEDOR = " & codigo_proveedor & "") > 0 Then
+            cnn.Close()
             Return 0
         Else
             Dim myTrans As SqlClient.SqlTransaction
@@ -68,8 +69,9 @@ Public Class FacturaAPagar
                 sql = ""
                 ' Header rates and totals are sent exactly as the caller formatted them. Only the
                 ' detail amounts below get the separator conversion.
-                Me.sql = "INSERT INTO COMPRAS(CODCOMPRA, CODMONEDA, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, NUMRESPONSABLE, RES_CODEMPRESA, COTIZACION1, COTIZACION2, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALCOMPRA,TOTALDESCUENTO, FECGRA, ESTADO, CODTIPOGASTODET, MODALIDADPAGO,CODCENTRO, CODPLANCUENTADEBE, CODPLANCUENTAHABER, FECHAPROCESO,NROTIMBRADO, NROORDEN)  VALUES (" & codcompras & ", " & codigo_moneda & ", " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & codigo_proveedor & ", " & codigo_comprobante & ", @NUMCOMPRA, '" & fecha_compra & "', @NUMRESPONSABLE, " & codigo_empresa & ", @COTIZACION1, @COTIZACION2, @TOTALEXENTA, @TOTALGRAVADA, @TOTALIVA, @TOTALCOMPRA, @TOTALDESCUENTO, GETDATE(), @ESTADO, " & tipoGasto & ", @MODALIDADPAGO," & codcentrocosto & ", @DEBE, @HABER, @FECHAPROCESO, @TIMBRADO, NULL )"
+                Me.sql = "INSERT INTO COMPRAS(CODCOMPRA, CODMONEDA, CODUSUARIO, CODEMPRESA, CODSUCURSAL, CODPROVEEDOR, CODCOMPROBANTE, NUMCOMPRA, FECHACOMPRA, NUMRESPONSABLE, RES_CODEMPRESA, COTIZACION1, COTIZACION2, TOTALEXENTA, TOTALGRAVADA, TOTALIVA, TOTALCOMPRA,TOTALDESCUENTO, FECGRA, ESTADO, CODTIPOGASTODET, MODALIDADPAGO,CODCENTRO, CODPLANCUENTADEBE, CODPLANCUENTAHABER, FECHAPROCESO,NROTIMBRADO, NROORDEN)  VALUES (" & codcompras & ", " & codigo_moneda & ", " & codigo_usuario & ", " & codigo_empresa & ", " & codigo_sucursal & ", " & codigo_proveedor & ", " & codigo_comprobante & ", @NUMCOMPRA, @FECHACOMPRA, @NUMRESPONSABLE, " & codigo_empresa & ", @COTIZACION1, @COTIZACION2, @TOTALEXENTA, @TOTALGRAVADA, @TOTALIVA, @TOTALCOMPRA, @TOTALDESCUENTO, GETDATE(), @ESTADO, " & tipoGasto & ", @MODALIDADPAGO," & codcentrocosto & ", @DEBE, @HABER, @FECHAPROCESO, @TIMBRADO, NULL )"
                 cmd.Parameters.AddWithValue("@NUMCOMPRA", If(numero_compra, ""))
+                cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
                 cmd.Parameters.AddWithValue("@NUMRESPONSABLE", If(numresponsable, ""))
                 cmd.Parameters.AddWithValue("@ESTADO", If(Estado, ""))
                 cmd.Parameters.AddWithValue("@FECHAPROCESO", If(fechaProceso, ""))
@@ -146,9 +148,10 @@ Public Class FacturaAPagar
                 Else
                     sql = "INSERT INTO ORDENPAGO (NROORDEN, CODMONEDA, CODPROVEEDOR, CODSUCURSAL, FECORDEN, CONCEPTO, " & _
                     " IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA, COTIZACION1, COTIZACION2, ESTADO, CODCOMPRA) " & _
-                    " VALUES (" & NumOrdenPago & ", " & codigo_moneda & ", " & codigo_proveedor & ", " & codigo_sucursal & ",  '" & fecha_compra & "', @CONCEPTO, @TOTALCOMPRA, " & codigo_usuario & ",  " & codigo_empresa & ", getdate (), @COTIZACION1, @COTIZACION2, " & estadoOrdenPago & ", " & codcompras & ") " & _
+                    " VALUES (" & NumOrdenPago & ", " & codigo_moneda & ", " & codigo_proveedor & ", " & codigo_sucursal & ",  @FECHACOMPRA, @CONCEPTO, @TOTALCOMPRA, " & codigo_usuario & ",  " & codigo_empresa & ", getdate (), @COTIZACION1, @COTIZACION2, " & estadoOrdenPago & ", " & codcompras & ") " & _
                     " UPDATE COMPRAS SET NROORDEN = " & NumOrdenPago & " WHERE CODCOMPRA = " & codcompras & "  AND CODEMPRESA = " & codigo_empresa & " "
                     cmd.Parameters.AddWithValue("@CONCEPTO", If(DescipcionGasto, ""))
+                    cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
                     cmd.Parameters.AddWithValue("@TOTALCOMPRA", total_compra)
                     cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
                     cmd.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
@@ -283,7 +286,7 @@ Public Class FacturaAPagar
                         "		END " & _
                         "INSERT INTO DEBITOS (CODDEBITO, NUMCUENTA, CODBANCO, CODTIPODEBITO, NUMBOLETA, FECHA, IMPORTE, NUMCEDULA, NOMBRE, APELLIDO, AUTORIZADO, CIAUTORIZADO, " & _
                         " NOMBREBENE, COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, FECGRA, CODTIPOCHEQUE, FECHAVENCIMIENTO, DEBITADO, ANULADO) " & _
-                        " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, '" & fecha_compra & "', @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DifeDias & ", 0)"
+                        " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHACOMPRA, @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DifeDias & ", 0)"
                         ' When the debit type is marked to print cheques, the chequebook's last
                         ' number is moved to the number actually used. That may be higher than the
                         ' one requested.
@@ -303,6 +306,7 @@ Public Class FacturaAPagar
                         cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
                         cmd.Parameters.AddWithValue("@COTIZ2", cotizPago2)
                         cmd.Parameters.AddWithValue("@VENCIMIENTO", detCheque.Rows(i).Item("VENCIMIENTO"))
+                        cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
                         cmd.CommandText = sql
                         dr = cmd.ExecuteReader
                         While dr.Read()
@@ -607,10 +611,11 @@ Public Class FacturaAPagar
             ' An edit does not change ESTADO or NUMRESPONSABLE.
             sql = "UPDATE COMPRAS SET CODMONEDA = " & codigo_moneda & ", CODUSUARIO = " & codigo_usuario & ", CODSUCURSAL = " & codigo_sucursal & ", " & _
             "CODPROVEEDOR = " & codigo_proveedor & ", CODCOMPROBANTE = " & codigo_comprobante & ", " & _
-            "NUMCOMPRA = @NUMCOMPRA, FECHACOMPRA = '" & fecha_compra & "', COTIZACION1 = @COTIZACION1, " & _
+            "NUMCOMPRA = @NUMCOMPRA, FECHACOMPRA = @FECHACOMPRA, COTIZACION1 = @COTIZACION1, " & _
             "COTIZACION2 = @COTIZACION2, TOTALEXENTA = @TOTALEXENTA, TOTALGRAVADA = @TOTALGRAVADA, TOTALIVA = @TOTALIVA, TOTALCOMPRA = @TOTALCOMPRA,  MODALIDADPAGO = @MODALIDADPAGO, TOTALDESCUENTO = @TOTALDESCUENTO, CODCENTRO = " & codcentrocosto & ", FECGRA = GETDATE(), " & _
             "CODTIPOGASTODET = " & TipoGasto & ", CODPLANCUENTADEBE = @DEBE, CODPLANCUENTAHABER = @HABER, FECHAPROCESO = @FECHAPROCESO, NROTIMBRADO = @TIMBRADO WHERE CODCOMPRA = " & cod_compra & ""
             Cmd.Parameters.AddWithValue("@NUMCOMPRA", If(numero_compra, ""))
+            Cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
             Cmd.Parameters.AddWithValue("@FECHAPROCESO", If(FechaProceso, ""))
             Cmd.Parameters.AddWithValue("@TIMBRADO", If(timbrado, ""))
             Cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
@@ -630,9 +635,10 @@ Public Class FacturaAPagar
             sql = ""
             ' The linked order follows the new header: branch, supplier, date, currency, rates,
             ' total and concept.
-            sql = "UPDATE ORDENPAGO SET CODSUCURSAL = " & codigo_sucursal & ", CODPROVEEDOR = " & codigo_proveedor & ",  FECORDEN = '" & fecha_compra & "', CODMONEDA = " & codigo_moneda & ", " & _
+            sql = "UPDATE ORDENPAGO SET CODSUCURSAL = " & codigo_sucursal & ", CODPROVEEDOR = " & codigo_proveedor & ",  FECORDEN = @FECHACOMPRA, CODMONEDA = " & codigo_moneda & ", " & _
             "COTIZACION1 = @COTIZACION1, COTIZACION2 = @COTIZACION2,  IMPORTE = @TOTALCOMPRA, FECGRA = GETDATE(), Concepto = @CONCEPTO WHERE CODCOMPRA = " & cod_compra & ""
             Cmd.Parameters.AddWithValue("@CONCEPTO", If(DescripcionTipoGasto, ""))
+            Cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
             Cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
             Cmd.Parameters.AddWithValue("@COTIZACION2", cotizacion2)
             Cmd.Parameters.AddWithValue("@TOTALCOMPRA", total_compra)
@@ -891,7 +897,7 @@ Public Class FacturaAPagar
                             "		END " & _
                             "INSERT INTO DEBITOS (CODDEBITO, NUMCUENTA, CODBANCO, CODTIPODEBITO, NUMBOLETA, FECHA, IMPORTE, NUMCEDULA, NOMBRE, APELLIDO, AUTORIZADO, CIAUTORIZADO, " & _
                             " NOMBREBENE, COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, FECGRA, CODTIPOCHEQUE, FECHAVENCIMIENTO, DEBITADO, ANULADO) " & _
-                            " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, '" & fecha_compra & "', @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DiferenciaDias & ", 0)"
+                            " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHACOMPRA, @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DiferenciaDias & ", 0)"
                             If confImprimeCheque = 1 Then
                                 sql = sql & "UPDATE CHEQUERA SET ULTIMONUMERO =  @NUMEROCOMPROBANTE " & _
                                 "WHERE CODTIPOCHEQUE = @CODTIPOCHEQUE AND CODEMPRESA = " & codigo_empresa & " " & _
@@ -908,6 +914,7 @@ Public Class FacturaAPagar
                             Cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
                             Cmd.Parameters.AddWithValue("@COTIZ2", cotizPago2)
                             Cmd.Parameters.AddWithValue("@VENCIMIENTO", detCheque.Rows(i).Item("VENCIMIENTO"))
+                            Cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
                             Cmd.CommandText = sql
                             dr = Cmd.ExecuteReader
                             While dr.Read()

@@ -203,6 +203,21 @@ Public Class FacturaAPagarTests
         Assert.Equal(102D, CDec(Valor("SELECT ULTIMONUMERO FROM CHEQUERA WHERE CODTIPOCHEQUE = 1")))
     End Sub
 
+    ' ---- insertar and Modificar on a server that reads text dates month first ----
+
+    <Fact>
+    Public Sub FechaDeCompra_SeGuardaIgualConUnServidorQueLeeElMesPrimero()
+        ' An English login reads 05/01/2026 written as text as 1 May.
+        Environment.SetEnvironmentVariable("SENT_CONEXION", Environment.GetEnvironmentVariable("SENT_CONEXION") & ";Current Language=us_english")
+        cuotas.Rows.Clear()
+        cheques.Rows(0)("VENCIMIENTO") = "01/01/2026"
+        Dim codigo = Insertar(fecha:="05/01/2026")
+        Dim fechas = {"FECHACOMPRA FROM COMPRAS", "FECORDEN FROM ORDENPAGO", "FECHA FROM DEBITOS"}
+        Assert.Equal({#1/5/2026#, #1/5/2026#, #1/5/2026#}, fechas.Select(Function(c) CDate(Valor("SELECT " & c))))
+        Assert.True(Modificar(codigo, "2", 1, fecha:="06/01/2026"))
+        Assert.Equal({#1/6/2026#, #1/6/2026#, #1/6/2026#}, fechas.Select(Function(c) CDate(Valor("SELECT " & c))))
+    End Sub
+
     ' ---- insertar and eliminar with a cheque shared by two purchases ----
 
     <Fact>

@@ -58,15 +58,15 @@ Public MustInherit Class Prueba
         Return t
     End Function
 
-    ''' <summary>insertar with the purchase of the input tables, dated 15/01/2026, for 1.100.000.</summary>
-    Protected Function Insertar(Optional numero As String = "001-001-0001234", Optional modalidad As String = "1", Optional ordenPago As String = "", Optional estado As String = "5") As Long
-        Return facturas.insertar(1, 0, 1, 1, 1, 1, 1, 1, numero, New Date(2026, 1, 15), "1", "1", "0", "1004762", "95671", "1100000", "0",
-                                 "R01", estado, cuotas, 1, modalidad, iva, "GASTOS GENERALES", "0", "0", ordenPago, pagos, tarjetas, cheques, notas, "15/01/2026", "12345678")
+    ''' <summary>insertar with the purchase of the input tables, dated 15/01/2026 unless told, for 1.100.000.</summary>
+    Protected Function Insertar(Optional numero As String = "001-001-0001234", Optional modalidad As String = "1", Optional ordenPago As String = "", Optional estado As String = "5", Optional fecha As String = "15/01/2026") As Long
+        Return facturas.insertar(1, 0, 1, 1, 1, 1, 1, 1, numero, CDate(fecha), "1", "1", "0", "1004762", "95671", "1100000", "0",
+                                 "R01", estado, cuotas, 1, modalidad, iva, "GASTOS GENERALES", "0", "0", ordenPago, pagos, tarjetas, cheques, notas, fecha, "12345678")
     End Function
 
-    Protected Function Modificar(codigo As Long, modalidad As String, modificaFormaPagos As Integer, Optional total As String = "1100000", Optional formas As DataTable = Nothing) As Boolean
-        Return facturas.Modificar(1, codigo, 1, 1, 1, 1, 1, 1, "001-001-0001234", New Date(2026, 1, 15), "1", "1", "0", "1004762", "95671", total, "0",
-                                  "R01", cuotas, 1, modalidad, iva, "GASTOS GENERALES", "0", "0", If(formas, pagos), tarjetas, cheques, notas, modificaFormaPagos, "1", "15/01/2026", "12345678")
+    Protected Function Modificar(codigo As Long, modalidad As String, modificaFormaPagos As Integer, Optional total As String = "1100000", Optional formas As DataTable = Nothing, Optional fecha As String = "15/01/2026") As Boolean
+        Return facturas.Modificar(1, codigo, 1, 1, 1, 1, 1, 1, "001-001-0001234", CDate(fecha), "1", "1", "0", "1004762", "95671", total, "0",
+                                  "R01", cuotas, 1, modalidad, iva, "GASTOS GENERALES", "0", "0", If(formas, pagos), tarjetas, cheques, notas, modificaFormaPagos, "1", fecha, "12345678")
     End Function
 
     Protected Function Eliminar(codigo As Long) As Boolean

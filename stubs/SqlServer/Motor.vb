@@ -51,6 +51,8 @@ Public Class Motor
     Private sesionEnCurso As Object
     Private ultimoError As ErrorSql
     Private agregados As Integer
+    ''' <summary>Set for a session whose login is in English: a date written as text is read month first.</summary>
+    Public MesPrimero As Boolean
 
     Public Sub New()
         db = New SqliteConnection("Data Source=:memory:")
@@ -625,8 +627,9 @@ Public Class Motor
         If TypeOf v Is Long OrElse TypeOf v Is Double Then Return New DateTime(1900, 1, 1).AddDays(CDbl(v)).ToString(FormatoFecha, Inv)
         Dim s = CStr(v).Trim()
         If s = "" Then Return "1900-01-01 00:00:00.000"
-        ' ISO and yyyymmdd, or day first as for a Spanish login, with an optional time and a. m. / p. m.
-        Dim m = Regex.Match(s, "^(?:(?<a>\d{4})-?(?<m>\d{1,2})-?(?<d>\d{1,2})|(?<d>\d{1,2})[/.-](?<m>\d{1,2})[/.-](?<a>\d{4}))" &
+        ' ISO and yyyymmdd, or day first as for a Spanish login (month first for an English one), with an
+        ' optional time and a. m. / p. m.
+        Dim m = Regex.Match(s, "^(?:(?<a>\d{4})-?(?<m>\d{1,2})-?(?<d>\d{1,2})|(?<" & If(MesPrimero, "m", "d") & ">\d{1,2})[/.-](?<" & If(MesPrimero, "d", "m") & ">\d{1,2})[/.-](?<a>\d{4}))" &
                                "(?:[ T]+(?<h>\d{1,2}):(?<n>\d{2})(?::(?<s>\d{2})(?:\.(?<f>\d{1,7}))?)?)?\s*(?:(?<p>[ap])\.?\s*m\.?)?$", RegexOptions.IgnoreCase)
         Try
             If Not m.Success Then Throw New FormatException()

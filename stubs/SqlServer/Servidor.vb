@@ -32,6 +32,7 @@ Module Servidor
     Private Sub Atender(cliente As TcpClient, id As Integer)
         Dim red = cliente.GetStream()
         Dim enTransaccion = False
+        Dim mesPrimero = False
         Try
             Do
                 Dim tipo, estado As Byte
@@ -40,13 +41,18 @@ Module Servidor
                 Dim respuesta As New MemoryStream()
                 Dim w As New BinaryWriter(respuesta)
                 SyncLock motor
+                    motor.MesPrimero = mesPrimero
                     If (estado And &H8) <> 0 AndAlso enTransaccion Then
                         motor.Deshacer(id)
                         enTransaccion = False
                     End If
                     Select Case tipo
                         Case &H12 : Prelogin(w)
-                        Case &H10 : Login(w)
+                        Case &H10
+                            ' The login's language (Current Language of the connection string): in English
+                            ' a date written as text is read month first.
+                            mesPrimero = {"us_english", "english"}.Contains(Encoding.Unicode.GetString(datos, BitConverter.ToUInt16(datos, 64), BitConverter.ToUInt16(datos, 66) * 2).ToLowerInvariant())
+                            Login(w)
                         Case &H1
                             Dim inicio = BitConverter.ToInt32(datos, 0)
                             Responder(w, Encoding.Unicode.GetString(datos, inicio, datos.Length - inicio), New Dictionary(Of String, Variable), id, enTransaccion, False)
