@@ -512,16 +512,17 @@ Public Class FacturaAPagar
                     ' and only the link is removed. Otherwise both the link and the debit go. For
                     ' example, a 500000 debit with a 200000 share becomes 300000, and with a
                     ' 500000 share it is deleted. The subqueries find the order through
-                    ' ORDENPAGO.CODCOMPRA, so this must run while that ORDENPAGO row still exists.
+                    ' COMPRAS.NROORDEN, its own or the one it joined, so this must run while the
+                    ' COMPRAS row still exists.
                     sql = " DECLARE @DIFERENCIA NUMERIC(18,5) " & _
-                    " IF ((SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ")))  > 0 " & _
+                    " IF ((SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ")))  > 0 " & _
                     " BEGIN " & _
-                    " SET @DIFERENCIA = (SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ")) " & _
-                    " UPDATE DEBITOS SET IMPORTE = @DIFERENCIA WHERE CODDEBITO = " & codigoDebito(filadebito) & "  DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ") " & _
+                    " SET @DIFERENCIA = (SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ")) " & _
+                    " UPDATE DEBITOS SET IMPORTE = @DIFERENCIA WHERE CODDEBITO = " & codigoDebito(filadebito) & "  DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ") " & _
                     " END " & _
                     " ELSE " & _
                     " BEGIN " & _
-                    " DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ") " & _
+                    " DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ") " & _
                     " DELETE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & "  END "
                     cmd.CommandText = sql
                     cmd.ExecuteNonQuery()
@@ -541,9 +542,9 @@ Public Class FacturaAPagar
             cmd.CommandText = sql
             cmd.ExecuteNonQuery()
 
-            ' This is read before ORDENPAGO is changed below, so the audit text can still name the
-            ' order.
-            numeroOrdenPago = sentFuncion.Maximo("NROORDEN", "ORDENPAGO WHERE CODCOMPRA = " & cod_compra & " AND CODEMPRESA = " & codigo_empresa & "")
+            ' This is read before COMPRAS is deleted below, so the audit text can still name the
+            ' order, its own or the one it joined.
+            numeroOrdenPago = sentFuncion.Maximo("NROORDEN", "COMPRAS WHERE CODCOMPRA = " & cod_compra & " AND CODEMPRESA = " & codigo_empresa & "")
             sql = ""
             ' An order whose highest ESTADO is 1 is kept and only detached from the purchase. An
             ' order with any other value is deleted.
@@ -605,7 +606,7 @@ Public Class FacturaAPagar
         Cmd.Transaction = myTrans
         ' This is read before the Try and is used only for the audit text. The cheque links below
         ' take the numeroOrdenPago argument instead.
-        Dim NumOrdenPago As Long = sentFuncion.Maximo("NROORDEN", "ORDENPAGO WHERE CODCOMPRA = " & cod_compra & " AND CODEMPRESA = " & codigo_empresa & "")
+        Dim NumOrdenPago As Long = sentFuncion.Maximo("NROORDEN", "COMPRAS WHERE CODCOMPRA = " & cod_compra & " AND CODEMPRESA = " & codigo_empresa & "")
         Try
             sql = ""
             ' An edit does not change ESTADO or NUMRESPONSABLE.
@@ -698,14 +699,14 @@ Public Class FacturaAPagar
                     For filadebito As Long = 0 To cantCheque - 1
                         sql = ""
                         sql = " DECLARE @DIFERENCIA NUMERIC(18,5) " & _
-                        " IF ((SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ")))  > 0 " & _
+                        " IF ((SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ")))  > 0 " & _
                         " BEGIN " & _
-                        " SET @DIFERENCIA = (SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ")) " & _
-                        " UPDATE DEBITOS SET IMPORTE = @DIFERENCIA WHERE CODDEBITO = " & codigoDebito(filadebito) & "  DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ") " & _
+                        " SET @DIFERENCIA = (SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ")) " & _
+                        " UPDATE DEBITOS SET IMPORTE = @DIFERENCIA WHERE CODDEBITO = " & codigoDebito(filadebito) & "  DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ") " & _
                         " END " & _
                         " ELSE " & _
                         " BEGIN " & _
-                        " DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ") " & _
+                        " DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ") " & _
                         " DELETE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & "  END "
                         Cmd.CommandText = sql
                         Cmd.ExecuteNonQuery()
@@ -748,14 +749,14 @@ Public Class FacturaAPagar
                         For filadebito As Long = 0 To cantCheque - 1
                             sql = ""
                             sql = " DECLARE @DIFERENCIA NUMERIC(18,5) " & _
-                            " IF ((SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ")))  > 0 " & _
+                            " IF ((SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ")))  > 0 " & _
                             " BEGIN " & _
-                            " SET @DIFERENCIA = (SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ")) " & _
-                            " UPDATE DEBITOS SET IMPORTE = @DIFERENCIA WHERE CODDEBITO = " & codigoDebito(filadebito) & "  DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ") " & _
+                            " SET @DIFERENCIA = (SELECT IMPORTE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & ") - (SELECT IMPORTE FROM ORDENPAGOCHEQUE WHERE CODDEBITO = " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ")) " & _
+                            " UPDATE DEBITOS SET IMPORTE = @DIFERENCIA WHERE CODDEBITO = " & codigoDebito(filadebito) & "  DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ") " & _
                             " END " & _
                             " ELSE " & _
                             " BEGIN " & _
-                            " DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM ORDENPAGO WHERE CODCOMPRA = " & cod_compra & ") " & _
+                            " DELETE FROM ORDENPAGOCHEQUE WHERE CODDEBITO =  " & codigoDebito(filadebito) & " AND NROORDEN = (SELECT NROORDEN FROM COMPRAS WHERE CODCOMPRA = " & cod_compra & ") " & _
                             " DELETE FROM DEBITOS WHERE CODDEBITO = " & codigoDebito(filadebito) & "  END "
                             Cmd.CommandText = sql
                             Cmd.ExecuteNonQuery()

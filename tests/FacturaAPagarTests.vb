@@ -177,13 +177,17 @@ Public Class FacturaAPagarTests
     End Sub
 
     <Fact>
-    Public Sub Insertar_ConOrdenDadaLaUsanLaCompraSusChequesYLaAuditoria()
+    Public Sub OrdenDada_LaUsanLaCompraSusChequesYLaAuditoriaYEliminarQuitaSusEnlaces()
         Valor("INSERT INTO ORDENPAGO (NROORDEN, CODEMPRESA, ESTADO) VALUES (7, 1, 0)")
         Insertar(ordenPago:="7")
         Assert.Equal(7D, CDec(Valor("SELECT NROORDEN FROM COMPRAS")))
         Assert.Equal(1, Cuenta("ORDENPAGO"))
         Assert.Equal(7D, CDec(Valor("SELECT NROORDEN FROM ORDENPAGOCHEQUE")))
         Assert.Equal("Orden Pago Nro. 7", Valor("SELECT OBSERVACION FROM AUDITORIA"))
+        ' The order joined is not the purchase's own: it stays, and the cheque's link to it goes.
+        Assert.True(Eliminar(1))
+        Assert.Equal({1, 0, 0}, {"ORDENPAGO", "ORDENPAGOCHEQUE", "DEBITOS"}.Select(Function(t) Cuenta(t)))
+        Assert.Equal("Orden Pago Nro. 7", Valor("SELECT OBSERVACION FROM AUDITORIA WHERE BAJA = 1"))
     End Sub
 
     <Fact>
