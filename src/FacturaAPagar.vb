@@ -116,7 +116,6 @@ Public Class FacturaAPagar
                         cmd.Parameters.Clear()
                     Next
                 End If
-                Dim DescipcionGasto As String = DescripcionTipoGasto
                 Dim estadoOrdenPago As Long = 0
                 Dim NumOrdenPago As Long = 0
                 ' NumOrdenPago is the next free order number. When ordenPago is supplied it becomes
@@ -150,7 +149,7 @@ Public Class FacturaAPagar
                     " IMPORTE, CODUSUARIO, CODEMPRESA, FECGRA, COTIZACION1, COTIZACION2, ESTADO, CODCOMPRA) " & _
                     " VALUES (" & NumOrdenPago & ", " & codigo_moneda & ", " & codigo_proveedor & ", " & codigo_sucursal & ",  @FECHACOMPRA, @CONCEPTO, @TOTALCOMPRA, " & codigo_usuario & ",  " & codigo_empresa & ", getdate (), @COTIZACION1, @COTIZACION2, " & estadoOrdenPago & ", " & codcompras & ") " & _
                     " UPDATE COMPRAS SET NROORDEN = " & NumOrdenPago & " WHERE CODCOMPRA = " & codcompras & "  AND CODEMPRESA = " & codigo_empresa & " "
-                    cmd.Parameters.AddWithValue("@CONCEPTO", If(DescipcionGasto, ""))
+                    cmd.Parameters.AddWithValue("@CONCEPTO", If(DescripcionTipoGasto, ""))
                     cmd.Parameters.AddWithValue("@FECHACOMPRA", fecha_compra)
                     cmd.Parameters.AddWithValue("@TOTALCOMPRA", total_compra)
                     cmd.Parameters.AddWithValue("@COTIZACION1", cotizacion1)
