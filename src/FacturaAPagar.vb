@@ -170,7 +170,7 @@ Public Class FacturaAPagar
                     cotiz2 = cotiz2.Replace(".", "") : cotiz2 = cotiz2.Replace(",", ".")
                     mont = mont.Replace(".", "") : mont = mont.Replace(",", ".")
 
-                    Dim NumeroO As String
+                    Dim CodigoEgreso As String
                     ' Only cash rows, with NUMTIPOPAGO "EFE", create a CAJAEGRESOS row. Its
                     ' generated code comes back from the trailing SELECT and is stored in
                     ' COMPRASFORMAPAGO. Other rows store no outflow.
@@ -195,7 +195,7 @@ Public Class FacturaAPagar
                         dr = cmd.ExecuteReader
                         Try
                             dr.Read()
-                            NumeroO = dr.Item("NUMERO")
+                            CodigoEgreso = dr.Item("NUMERO")
                         Catch ex As Exception
                             MsgBox(ex.ToString)
                         Finally
@@ -205,12 +205,12 @@ Public Class FacturaAPagar
                     Else
                         ' The literal NULL is concatenated into the INSERT below as SQL text, not
                         ' sent as a parameter.
-                        NumeroO = "NULL"
+                        CodigoEgreso = "NULL"
                     End If
 
                     sql = ""
                     sql = "INSERT INTO COMPRASFORMAPAGO(CODPAGO, CODCOMPRA, CODTIPOPAGO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, CODEGRESO) " & _
-                    "VALUES(@LIN, " & codcompras & ", @CODTIPOPAGO, @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, " & NumeroO & ") "
+                    "VALUES(@LIN, " & codcompras & ", @CODTIPOPAGO, @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, " & CodigoEgreso & ") "
                     cmd.Parameters.AddWithValue("@LIN", detFormaPago.Rows(i).Item("LIN"))
                     cmd.Parameters.AddWithValue("@CODTIPOPAGO", detFormaPago.Rows(i).Item("CODTIPOPAGO"))
                     cmd.Parameters.AddWithValue("@CODMONEDA", detFormaPago.Rows(i).Item("CODMONEDA"))
@@ -798,7 +798,7 @@ Public Class FacturaAPagar
                         cotiz2 = cotiz2.Replace(".", "") : cotiz2 = cotiz2.Replace(",", ".")
                         mont = mont.Replace(".", "") : mont = mont.Replace(",", ".")
 
-                        Dim NumeroO As String
+                        Dim CodigoEgreso As String
                         If detFormaPago.Rows(i).Item("NUMTIPOPAGO") = "EFE" Then
                             Dim dscGasto As String = "PAGO DE FACTURA Nº: " + numero_compra
                             sql = ""
@@ -818,7 +818,7 @@ Public Class FacturaAPagar
                             dr = Cmd.ExecuteReader
                             Try
                                 dr.Read()
-                                NumeroO = dr.Item("NUMERO")
+                                CodigoEgreso = dr.Item("NUMERO")
                             Catch ex As Exception
                                 MsgBox(ex.ToString)
                             Finally
@@ -826,11 +826,11 @@ Public Class FacturaAPagar
                             End Try
                             Cmd.Parameters.Clear()
                         Else
-                            NumeroO = "NULL"
+                            CodigoEgreso = "NULL"
                         End If
                         sql = ""
                         sql = "INSERT INTO COMPRASFORMAPAGO(CODPAGO, CODCOMPRA, CODTIPOPAGO, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, CODEGRESO) " & _
-                        "VALUES(@LIN, " & cod_compra & ", @CODTIPOPAGO, @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, " & NumeroO & " ) "
+                        "VALUES(@LIN, " & cod_compra & ", @CODTIPOPAGO, @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, " & CodigoEgreso & " ) "
                         Cmd.Parameters.AddWithValue("@LIN", detFormaPago.Rows(i).Item("LIN"))
                         Cmd.Parameters.AddWithValue("@CODTIPOPAGO", detFormaPago.Rows(i).Item("CODTIPOPAGO"))
                         Cmd.Parameters.AddWithValue("@CODMONEDA", detFormaPago.Rows(i).Item("CODMONEDA"))
