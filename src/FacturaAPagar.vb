@@ -222,7 +222,7 @@ Public Class FacturaAPagar
                     cmd.Parameters.Clear()
                 Next
                 sql = ""
-                Dim LineaCheque As Integer
+                Dim LineaPago As Integer
                 Dim cotizPago1, cotizPago2, Monto As String
                 Dim FechaCheque As Date
                 Dim CodigoDebito As Long
@@ -230,13 +230,13 @@ Public Class FacturaAPagar
                 Dim confImprimeCheque As Integer
                 Dim codOP As Long
                 For i As Integer = 0 To detCheque.Rows.Count - 1
-                    LineaCheque = detCheque.Rows(i).Item("linea")
+                    LineaPago = detCheque.Rows(i).Item("linea")
                     ' Find searches detFormaPago by its primary key, so that table must have one
                     ' on the payment line number. The cheque's amount, rates and currency come
                     ' from that payment row, not from the cheque row. A line with no payment row
                     ' leaves row as Nothing, the next line throws, and the whole purchase is
                     ' rolled back.
-                    row = detFormaPago.Rows.Find(LineaCheque)
+                    row = detFormaPago.Rows.Find(LineaPago)
                     cotizPago1 = row.Item("cotizacion1")
                     cotizPago2 = row.Item("cotizacion2")
                     Monto = row.Item("importe")
@@ -343,7 +343,7 @@ Public Class FacturaAPagar
                     sql = ""
                     ' CODPAGO is the payment line number, which DsRecorrerCheque returns as LINEA.
                     sql = "INSERT INTO COMPRASCHEQUESEMITIDOS(CODPAGO, CODCOMPRA, CODDEBITO, CODMONEDA, IMPORTE, COTIZACION1, COTIZACION2) " & _
-                    "VALUES(" & LineaCheque & ", " & codcompras & ", " & codOP & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
+                    "VALUES(" & LineaPago & ", " & codcompras & ", " & codOP & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
                     cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
                     cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                     cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
@@ -357,8 +357,8 @@ Public Class FacturaAPagar
                 'tarjetas
                 sql = ""
                 For i As Integer = 0 To detTarjeta.Rows.Count - 1
-                    LineaCheque = detTarjeta.Rows(i).Item("linea")
-                    row = detFormaPago.Rows.Find(LineaCheque)
+                    LineaPago = detTarjeta.Rows(i).Item("linea")
+                    row = detFormaPago.Rows.Find(LineaPago)
                     cotizPago1 = row.Item("cotizacion1")
                     cotizPago2 = row.Item("cotizacion2")
                     Monto = row.Item("importe")
@@ -367,7 +367,7 @@ Public Class FacturaAPagar
                     Monto = Monto.Replace(".", "") : Monto = Monto.Replace(",", ".")
                     sql = " "
                     sql = "INSERT COMPRASTARJETAS(CODPAGO, CODCOMPRA, CODTARJETA, NUMTARJETA, IMPORTE, " & _
-                    "CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & LineaCheque & ", " & codcompras & ", @CODTARJETA, @NUMTARJETA, @IMPORTE, " & _
+                    "CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & LineaPago & ", " & codcompras & ", @CODTARJETA, @NUMTARJETA, @IMPORTE, " & _
                     "@CODMONEDA, @COTIZ1, @COTIZ2) "
                     cmd.Parameters.AddWithValue("@CODTARJETA", detTarjeta.Rows(i).Item("CODTARJETA"))
                     cmd.Parameters.AddWithValue("@NUMTARJETA", detTarjeta.Rows(i).Item("NUMERO"))
@@ -387,8 +387,8 @@ Public Class FacturaAPagar
                 sql = ""
                 'notascredito
                 For i As Integer = 0 To detNotaCredito.Rows.Count - 1
-                    LineaCheque = detNotaCredito.Rows(i).Item("linea")
-                    row = detFormaPago.Rows.Find(LineaCheque)
+                    LineaPago = detNotaCredito.Rows(i).Item("linea")
+                    row = detFormaPago.Rows.Find(LineaPago)
                     cotizPago1 = row.Item("cotizacion1")
                     cotizPago2 = row.Item("cotizacion2")
                     Monto = row.Item("importe")
@@ -397,7 +397,7 @@ Public Class FacturaAPagar
                     Monto = Monto.Replace(".", "") : Monto = Monto.Replace(",", ".")
                     sql = ""
                     sql = "INSERT COMPRASNOTACREDITO(CODPAGO, CODCOMPRA, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                    "VALUES(" & LineaCheque & ", " & codcompras & ", " & codigoNotaCredito & ", @NUMNOTACREDITO, @IMPORTE, @CODMONEDA, @COTIZ1, @COTIZ2) "
+                    "VALUES(" & LineaPago & ", " & codcompras & ", " & codigoNotaCredito & ", @NUMNOTACREDITO, @IMPORTE, @CODMONEDA, @COTIZ1, @COTIZ2) "
                     cmd.Parameters.AddWithValue("@NUMNOTACREDITO", detNotaCredito.Rows(i).Item("NUMERO"))
                     cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                     cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
@@ -844,7 +844,7 @@ Public Class FacturaAPagar
 
                     'cheques
                     sql = ""
-                    Dim LineaCheque As Integer
+                    Dim LineaPago As Integer
                     Dim cotizPago1, cotizPago2, Monto As String
                     Dim FechaCheque As Date
                     Dim codDebitoCheque As Long
@@ -852,8 +852,8 @@ Public Class FacturaAPagar
                     Dim confImprimeCheque As Integer
                     Dim codOP As Long
                     For i As Integer = 0 To detCheque.Rows.Count - 1
-                        LineaCheque = detCheque.Rows(i).Item("linea")
-                        row = detFormaPago.Rows.Find(LineaCheque)
+                        LineaPago = detCheque.Rows(i).Item("linea")
+                        row = detFormaPago.Rows.Find(LineaPago)
                         cotizPago1 = row.Item("cotizacion1")
                         cotizPago2 = row.Item("cotizacion2")
                         Monto = row.Item("importe")
@@ -948,7 +948,7 @@ Public Class FacturaAPagar
 
                         sql = ""
                         sql = "INSERT INTO COMPRASCHEQUESEMITIDOS(CODPAGO, CODCOMPRA, CODDEBITO, CODMONEDA, IMPORTE, COTIZACION1, COTIZACION2) " & _
-                        "VALUES(" & LineaCheque & ", " & cod_compra & ", " & codOP & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
+                        "VALUES(" & LineaPago & ", " & cod_compra & ", " & codOP & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
                         Cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
                         Cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                         Cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
@@ -961,8 +961,8 @@ Public Class FacturaAPagar
                     'tarjetas
                     sql = ""
                     For i As Integer = 0 To detTarjeta.Rows.Count - 1
-                        LineaCheque = detTarjeta.Rows(i).Item("linea")
-                        row = detFormaPago.Rows.Find(LineaCheque)
+                        LineaPago = detTarjeta.Rows(i).Item("linea")
+                        row = detFormaPago.Rows.Find(LineaPago)
                         cotizPago1 = row.Item("cotizacion1")
                         cotizPago2 = row.Item("cotizacion2")
                         Monto = row.Item("importe")
@@ -971,7 +971,7 @@ Public Class FacturaAPagar
                         Monto = Monto.Replace(".", "") : Monto = Monto.Replace(",", ".")
                         sql = " "
                         sql = "INSERT COMPRASTARJETAS(CODPAGO, CODCOMPRA, CODTARJETA, NUMTARJETA, IMPORTE, " & _
-                        "CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & LineaCheque & ", " & cod_compra & ", @CODTARJETA, @NUMTARJETA, @IMPORTE, " & _
+                        "CODMONEDA, COTIZACION1, COTIZACION2) VALUES(" & LineaPago & ", " & cod_compra & ", @CODTARJETA, @NUMTARJETA, @IMPORTE, " & _
                         "@CODMONEDA, @COTIZ1, @COTIZ2) "
                         Cmd.Parameters.AddWithValue("@CODTARJETA", detTarjeta.Rows(i).Item("CODTARJETA"))
                         Cmd.Parameters.AddWithValue("@NUMTARJETA", detTarjeta.Rows(i).Item("NUMERO"))
@@ -988,8 +988,8 @@ Public Class FacturaAPagar
                     sql = ""
                     'notascredito
                     For i As Integer = 0 To detNotaCredito.Rows.Count - 1
-                        LineaCheque = detNotaCredito.Rows(i).Item("linea")
-                        row = detFormaPago.Rows.Find(LineaCheque)
+                        LineaPago = detNotaCredito.Rows(i).Item("linea")
+                        row = detFormaPago.Rows.Find(LineaPago)
                         cotizPago1 = row.Item("cotizacion1")
                         cotizPago2 = row.Item("cotizacion2")
                         Monto = row.Item("importe")
@@ -998,7 +998,7 @@ Public Class FacturaAPagar
                         Monto = Monto.Replace(".", "") : Monto = Monto.Replace(",", ".")
                         sql = ""
                         sql = "INSERT COMPRASNOTACREDITO(CODPAGO, CODCOMPRA, CODCOMPROBANTE, NUMNOTACREDITO, IMPORTE, CODMONEDA, COTIZACION1, COTIZACION2) " & _
-                        "VALUES(" & LineaCheque & ", " & cod_compra & ", " & codigoNotaCredito & ", @NUMNOTACREDITO, @IMPORTE, @CODMONEDA, @COTIZ1, @COTIZ2) "
+                        "VALUES(" & LineaPago & ", " & cod_compra & ", " & codigoNotaCredito & ", @NUMNOTACREDITO, @IMPORTE, @CODMONEDA, @COTIZ1, @COTIZ2) "
                         Cmd.Parameters.AddWithValue("@NUMNOTACREDITO", detNotaCredito.Rows(i).Item("NUMERO"))
                         Cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                         Cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
