@@ -228,7 +228,7 @@ Public Class FacturaAPagar
                 Dim CodigoDebito As Long
                 Dim DifeDias As Integer
                 Dim confImprimeCheque As Integer
-                Dim codOP As Long
+                Dim codDebitoEmitido As Long
                 For i As Integer = 0 To detCheque.Rows.Count - 1
                     LineaPago = detCheque.Rows(i).Item("linea")
                     ' Find searches detFormaPago by its primary key, so that table must have one
@@ -309,7 +309,7 @@ Public Class FacturaAPagar
                         cmd.CommandText = sql
                         dr = cmd.ExecuteReader
                         While dr.Read()
-                            codOP = dr.Item("CODIGODEBITO")
+                            codDebitoEmitido = dr.Item("CODIGODEBITO")
                         End While
                         dr.Close()
                         cmd.Parameters.Clear()
@@ -318,7 +318,7 @@ Public Class FacturaAPagar
                         ' one cheque can carry payments from several purchases. eliminar and
                         ' Modificar subtract the share again.
                         Me.sql = " UPDATE DEBITOS SET IMPORTE = IMPORTE + @IMPORTE WHERE CODDEBITO = " & CodigoDebito & "  "
-                        codOP = CodigoDebito
+                        codDebitoEmitido = CodigoDebito
                         cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                         cmd.CommandText = sql
                         cmd.ExecuteNonQuery()
@@ -331,7 +331,7 @@ Public Class FacturaAPagar
                     sql = "DECLARE @CODAFECTADA NUMERIC(18) " & _
                     "SET @CODAFECTADA = (SELECT ISNULL(MAX(CODAFECTADA),0) + 1 FROM ORDENPAGOCHEQUE) " & _
                     "INSERT INTO ORDENPAGOCHEQUE(CODAFECTADA, CODDEBITO, NROORDEN, CODEMPRESA, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, IMPORTEPAGO) " & _
-                    "VALUES (@CODAFECTADA, " & codOP & ", " & NumOrdenPago & ", " & codigo_empresa & ", @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, @IMPORTE)"
+                    "VALUES (@CODAFECTADA, " & codDebitoEmitido & ", " & NumOrdenPago & ", " & codigo_empresa & ", @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, @IMPORTE)"
                     cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
                     cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
                     cmd.Parameters.AddWithValue("@COTIZ2", cotizPago2)
@@ -343,7 +343,7 @@ Public Class FacturaAPagar
                     sql = ""
                     ' CODPAGO is the payment line number, which DsRecorrerCheque returns as LINEA.
                     sql = "INSERT INTO COMPRASCHEQUESEMITIDOS(CODPAGO, CODCOMPRA, CODDEBITO, CODMONEDA, IMPORTE, COTIZACION1, COTIZACION2) " & _
-                    "VALUES(" & LineaPago & ", " & codcompras & ", " & codOP & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
+                    "VALUES(" & LineaPago & ", " & codcompras & ", " & codDebitoEmitido & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
                     cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
                     cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                     cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
@@ -850,7 +850,7 @@ Public Class FacturaAPagar
                     Dim codDebitoCheque As Long
                     Dim DiferenciaDias As Integer
                     Dim confImprimeCheque As Integer
-                    Dim codOP As Long
+                    Dim codDebitoEmitido As Long
                     For i As Integer = 0 To detCheque.Rows.Count - 1
                         LineaPago = detCheque.Rows(i).Item("linea")
                         row = detFormaPago.Rows.Find(LineaPago)
@@ -918,13 +918,13 @@ Public Class FacturaAPagar
                             Cmd.CommandText = sql
                             dr = Cmd.ExecuteReader
                             While dr.Read()
-                                codOP = dr.Item("CODIGODEBITO")
+                                codDebitoEmitido = dr.Item("CODIGODEBITO")
                             End While
                             dr.Close()
                             Cmd.Parameters.Clear()
                         Else
                             Me.sql = " UPDATE DEBITOS SET IMPORTE = IMPORTE + @IMPORTE WHERE CODDEBITO = " & codDebitoCheque & "  "
-                            codOP = codDebitoCheque
+                            codDebitoEmitido = codDebitoCheque
                             Cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                             Cmd.CommandText = sql
                             Cmd.ExecuteNonQuery()
@@ -935,7 +935,7 @@ Public Class FacturaAPagar
                         sql = "DECLARE @CODAFECTADA NUMERIC(18) " & _
                         "SET @CODAFECTADA = (SELECT ISNULL(MAX(CODAFECTADA),0) + 1 FROM ORDENPAGOCHEQUE) " & _
                         "INSERT INTO ORDENPAGOCHEQUE(CODAFECTADA, CODDEBITO, NROORDEN, CODEMPRESA, CODMONEDA, COTIZACION1, COTIZACION2, IMPORTE, IMPORTEPAGO) " & _
-                        "VALUES (@CODAFECTADA, " & codOP & ", @NROORDEN, " & codigo_empresa & ", @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, @IMPORTE)"
+                        "VALUES (@CODAFECTADA, " & codDebitoEmitido & ", @NROORDEN, " & codigo_empresa & ", @CODMONEDA, @COTIZ1, @COTIZ2, @IMPORTE, @IMPORTE)"
                         ' The order number comes from the numeroOrdenPago argument.
                         Cmd.Parameters.AddWithValue("@NROORDEN", numeroOrdenPago)
                         Cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
@@ -948,7 +948,7 @@ Public Class FacturaAPagar
 
                         sql = ""
                         sql = "INSERT INTO COMPRASCHEQUESEMITIDOS(CODPAGO, CODCOMPRA, CODDEBITO, CODMONEDA, IMPORTE, COTIZACION1, COTIZACION2) " & _
-                        "VALUES(" & LineaPago & ", " & cod_compra & ", " & codOP & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
+                        "VALUES(" & LineaPago & ", " & cod_compra & ", " & codDebitoEmitido & ", @CODMONEDA, @IMPORTE, @COTIZ1, @COTIZ2) "
                         Cmd.Parameters.AddWithValue("@CODMONEDA", row.Item("CODMONEDA"))
                         Cmd.Parameters.AddWithValue("@IMPORTE", Monto)
                         Cmd.Parameters.AddWithValue("@COTIZ1", cotizPago1)
