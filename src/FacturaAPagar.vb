@@ -226,7 +226,7 @@ Public Class FacturaAPagar
                 Dim cotizPago1, cotizPago2, Monto As String
                 Dim FechaCheque As Date
                 Dim CodigoDebito As Long
-                Dim DifeDias As Integer
+                Dim Debitado As Integer
                 Dim confImprimeCheque As Integer
                 Dim codDebitoEmitido As Long
                 For i As Integer = 0 To detCheque.Rows.Count - 1
@@ -249,9 +249,9 @@ Public Class FacturaAPagar
                     ' DEBITADO is stored as 1 for a cheque due after the purchase date, and as 0
                     ' for one due on or before it.
                     If FechaCheque > fecha_compra Then
-                        DifeDias = 1
+                        Debitado = 1
                     Else
-                        DifeDias = 0
+                        Debitado = 0
                     End If
                     ' This is read per debit type. Only the value 1 adds the chequebook update
                     ' below.
@@ -285,7 +285,7 @@ Public Class FacturaAPagar
                         "		END " & _
                         "INSERT INTO DEBITOS (CODDEBITO, NUMCUENTA, CODBANCO, CODTIPODEBITO, NUMBOLETA, FECHA, IMPORTE, NUMCEDULA, NOMBRE, APELLIDO, AUTORIZADO, CIAUTORIZADO, " & _
                         " NOMBREBENE, COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, FECGRA, CODTIPOCHEQUE, FECHAVENCIMIENTO, DEBITADO, ANULADO) " & _
-                        " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHACOMPRA, @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DifeDias & ", 0)"
+                        " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHACOMPRA, @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & Debitado & ", 0)"
                         ' When the debit type is marked to print cheques, the chequebook's last
                         ' number is moved to the number actually used. That may be higher than the
                         ' one requested.
@@ -848,7 +848,7 @@ Public Class FacturaAPagar
                     Dim cotizPago1, cotizPago2, Monto As String
                     Dim FechaCheque As Date
                     Dim codDebitoCheque As Long
-                    Dim DiferenciaDias As Integer
+                    Dim Debitado As Integer
                     Dim confImprimeCheque As Integer
                     Dim codDebitoEmitido As Long
                     For i As Integer = 0 To detCheque.Rows.Count - 1
@@ -864,9 +864,9 @@ Public Class FacturaAPagar
                         codDebitoCheque = detCheque.Rows(i).Item("CodDebito")
 
                         If FechaCheque > fecha_compra Then
-                            DiferenciaDias = 1
+                            Debitado = 1
                         Else
-                            DiferenciaDias = 0
+                            Debitado = 0
                         End If
                         confImprimeCheque = sentFuncion.Descripcion_Tabla("IMPRIMECHEQUE", "TIPODEBITO", "CODTIPODEBITO", detCheque.Rows(i).Item("CODTIPODEBITO"), codigo_empresa)
                         ' The cleanup above may have deleted this debit if its whole amount
@@ -897,7 +897,7 @@ Public Class FacturaAPagar
                             "		END " & _
                             "INSERT INTO DEBITOS (CODDEBITO, NUMCUENTA, CODBANCO, CODTIPODEBITO, NUMBOLETA, FECHA, IMPORTE, NUMCEDULA, NOMBRE, APELLIDO, AUTORIZADO, CIAUTORIZADO, " & _
                             " NOMBREBENE, COTIZACION1, COTIZACION2, CODUSUARIO, CODEMPRESA, FECGRA, CODTIPOCHEQUE, FECHAVENCIMIENTO, DEBITADO, ANULADO) " & _
-                            " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHACOMPRA, @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & DiferenciaDias & ", 0)"
+                            " VALUES ( @CODIGODEBITO, @CUENTA, @CODBANCO , @CODTIPODEBITO , @NUMEROCOMPROBANTE, @FECHACOMPRA, @IMPORTE, '', " & "'', '', '', '', @BENEFICIARIO, " & " @COTIZ1, @COTIZ2, " & codigo_usuario & ", " & codigo_empresa & ", GETDATE (), @CODTIPOCHEQUE,  " & " @VENCIMIENTO, " & Debitado & ", 0)"
                             If confImprimeCheque = 1 Then
                                 sql = sql & "UPDATE CHEQUERA SET ULTIMONUMERO =  @NUMEROCOMPROBANTE " & _
                                 "WHERE CODTIPOCHEQUE = @CODTIPOCHEQUE AND CODEMPRESA = " & codigo_empresa & " " & _
