@@ -451,7 +451,7 @@ Public Class FacturaAPagar
         ' Holds indexes 0 to 9999, so at most 10000 debit codes can be collected per purchase.
         Dim codigoDebito(9999) As Long
         Dim numeroOrdenPago As Long
-        Dim cantCheque As Long = 0, fil As Long
+        Dim cantCheque As Long = 0
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         cmd = cnn.CreateCommand
@@ -588,7 +588,6 @@ Public Class FacturaAPagar
         Dim codigoDebito(9999) As Long
 
         Dim cantCheque As Long = 0
-        Dim fil As Long
         cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         Dim Cmd As SqlClient.SqlCommand
