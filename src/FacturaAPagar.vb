@@ -36,7 +36,6 @@ Public Class FacturaAPagar
     ''' back.
     ''' </summary>
     Public Function insertar(ByVal codcentrocosto As Long, ByVal codcompras As Long, ByVal codigo_moneda As Long, ByVal codigo_usuario As Long, ByVal codigo_empresa As Long, ByVal codigo_sucursal As Integer, ByVal codigo_proveedor As Long, ByVal codigo_comprobante As Integer, ByVal numero_compra As String, ByVal fecha_compra As Date, ByVal cotizacion1 As String, ByVal cotizacion2 As String, ByVal total_exenta As String, ByVal total_gravada As String, ByVal total_iva As String, ByVal total_compra As String, ByVal total_descuento As String, ByVal numresponsable As String, ByVal Estado As String, ByVal detpaganza As DataTable, ByVal tipoGasto As Long, ByVal ModalidadPago As String, ByVal detalle_tabla_iva As DataTable, ByVal DescripcionTipoGasto As String, ByVal debe As String, ByVal haber As String, ByVal ordenPago As String, ByVal detFormaPago As DataTable, ByVal detTarjeta As DataTable, ByVal detCheque As DataTable, ByVal detNotaCredito As DataTable, ByVal fechaProceso As String, ByVal timbrado As String) As Long
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         Dim cmd As SqlClient.SqlCommand = cnn.CreateCommand
         ' The codcompras argument is discarded and the code is generated here. A result of 0 is
@@ -452,7 +451,6 @@ Public Class FacturaAPagar
         Dim codigoDebito(9999) As Long
         Dim numeroOrdenPago As Long
         Dim cantCheque As Long = 0
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         cmd = cnn.CreateCommand
         myTrans = cnn.BeginTransaction(IsolationLevel.ReadCommitted, "ComprobanteCompras")
@@ -588,7 +586,6 @@ Public Class FacturaAPagar
         Dim codigoDebito(9999) As Long
 
         Dim cantCheque As Long = 0
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         Dim Cmd As SqlClient.SqlCommand
         Cmd = cnn.CreateCommand
@@ -1045,9 +1042,7 @@ Public Class FacturaAPagar
     ''' Returns the codes of the company's purchases whose ESTADO is 5.
     ''' </summary>
     Public Function DsRecorrerCodigo(ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
-        da = New SqlClient.SqlDataAdapter
         sql = ""
         sql = "select codcompra from compras where codempresa = " & codigo_empresa & " and estado = 5"
         da = New SqlClient.SqlDataAdapter(sql, cnn)
@@ -1064,9 +1059,7 @@ Public Class FacturaAPagar
     ''' purchase make the query fail.
     ''' </summary>
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long, ByVal codigo_empresa As Long) As DataSet
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
-        da = New SqlClient.SqlDataAdapter
         Try
             sql = ""
             Me.sql = "SELECT C.CODCOMPRA, C.CODPROVEEDOR, C.CODMONEDA, C.CODCOMPROBANTE, C.CODSUCURSAL, " & _
@@ -1236,9 +1229,7 @@ Public Class FacturaAPagar
     ''' key column. Only the Codigo_Compras variant also returns codcompra.
     ''' </summary>
     Public Function DsRecorrerDescripcionMIVA(Optional ByVal Codigo_ConCompras As String = "", Optional ByVal Codigo_ConVentas As String = "", Optional ByVal Codigo_Compras As String = "") As DataSet
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
-        da = New SqlClient.SqlDataAdapter
         sql = ""
         Dim codigo As String = ""
         If Codigo_ConCompras <> "" Then
@@ -1436,7 +1427,6 @@ Public Class FacturaAPagar
             Return False
         End If
 
-        cnn = New SqlClient.SqlConnection
         cnn = ser.Abrir
         sql = ""
         ' The date travels as text and is cast on the server, so it must be in a format the
